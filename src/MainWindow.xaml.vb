@@ -445,7 +445,7 @@ Partial Public Class MainWindow
     Private Sub bgWorker_DoWork(sender As Object, e As DoWorkEventArgs)
         ' e.Argument is the duration in milliseconds; sleeping on the worker thread keeps the
         ' window responsive.
-        Threading.Thread.Sleep(e.Argument)
+        System.Threading.Thread.Sleep(e.Argument)
     End Sub
 
     Public Sub DisplayStatus(text As String, Optional durationMS As Integer = 3000)
