@@ -11,7 +11,7 @@ Partial Public Class MainWindow
 
     Private p_data As Object
     Private p_CurrentBuildUp As buildup
-    Private p_cancel As Boolean
+    Private p_cancel As Boolean = True
 
     Private p_dataRowsEdited As New HashSet(Of Integer)
 
@@ -344,6 +344,7 @@ Partial Public Class MainWindow
         Dim db As buildup = p_CurrentBuildUp
         Dim index As Integer = dgLayer.SelectedIndex
         db.insert(index, Nothing)
+        DataChanged(db.layers(index))
 
         With dgLayer
             .ItemsSource = Nothing

@@ -18,6 +18,12 @@ Public Class layer
     Private p_A As Double?
     Private p_e As Double?
     Private p_gDirect As Double?
+    Private p_lambda As Double?
+    Private p_mu As Double?
+    Private p_sd As Double?
+    Private p_c As Double?
+    Private p_r As Double?
+    Private p_comment As String
     Private p_isInterior As Boolean
     Private p_userDefined As Boolean
 
@@ -178,6 +184,75 @@ Public Class layer
     Public Function ShouldSerializegDirect() As Boolean
         ShouldSerializegDirect = Not p_gDirect Is Nothing
     End Function
+    Public Property lambda() As Double
+        Get
+            Return If(p_lambda.HasValue, p_lambda.Value, 0)
+        End Get
+        Set(ByVal value As Double)
+            p_lambda = value
+            If Not Application.Serialising Then userDefined = True
+        End Set
+    End Property
+    Public Function ShouldSerializelambda() As Boolean
+        ShouldSerializelambda = Not p_lambda Is Nothing
+    End Function
+    Public Property mu() As Double
+        Get
+            Return If(p_mu.HasValue, p_mu.Value, 0)
+        End Get
+        Set(ByVal value As Double)
+            p_mu = value
+            If Not Application.Serialising Then userDefined = True
+        End Set
+    End Property
+    Public Function ShouldSerializemu() As Boolean
+        ShouldSerializemu = Not p_mu Is Nothing
+    End Function
+    Public Property sd() As Double
+        Get
+            Return If(p_sd.HasValue, p_sd.Value, 0)
+        End Get
+        Set(ByVal value As Double)
+            p_sd = value
+            If Not Application.Serialising Then userDefined = True
+        End Set
+    End Property
+    Public Function ShouldSerializesd() As Boolean
+        ShouldSerializesd = Not p_sd Is Nothing
+    End Function
+    Public Property c() As Double
+        Get
+            Return If(p_c.HasValue, p_c.Value, 0)
+        End Get
+        Set(ByVal value As Double)
+            p_c = value
+            If Not Application.Serialising Then userDefined = True
+        End Set
+    End Property
+    Public Function ShouldSerializec() As Boolean
+        ShouldSerializec = Not p_c Is Nothing
+    End Function
+    Public Property r() As Double
+        Get
+            Return If(p_r.HasValue, p_r.Value, 0)
+        End Get
+        Set(ByVal value As Double)
+            p_r = value
+            If Not Application.Serialising Then userDefined = True
+        End Set
+    End Property
+    Public Function ShouldSerializer() As Boolean
+        ShouldSerializer = Not p_r Is Nothing
+    End Function
+    Public Property comment() As String
+        Get
+            Return p_comment
+        End Get
+        Set(ByVal value As String)
+            p_comment = value
+            If Not Application.Serialising Then userDefined = True
+        End Set
+    End Property
     <Xml.Serialization.XmlIgnore()>
     Public ReadOnly Property g() As Double
         Get

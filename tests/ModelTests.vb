@@ -48,7 +48,7 @@ Public Class ModelTests
         wand.add(New layer("Putz", layer.LayerTypes.Gewichtsangabe, 0.3))
         decke.add(New layer("Estrich", layer.LayerTypes.Schichtstaerke, 22, 5))
         Application.Serialising = False
-        wand.add(New layer("Ziegel", layer.LayerTypes.Schichtstaerke, 18, 20))
+        wand.add(New layer("Ziegel", layer.LayerTypes.Schichtstaerke, 18, 20) With {.lambda = 0.08, .comment = "Hochlochziegel"})
         lib1.add(wand)
         lib1.add(decke)
 
@@ -63,6 +63,17 @@ Public Class ModelTests
         Assert.Equal({"Ziegel"}, wand2.nameList)
         Assert.Equal(3.6, ziegel.g, 6)
         Assert.True(ziegel.userDefined)
+        Assert.Equal(0.08, ziegel.lambda)
+        Assert.Equal("Hochlochziegel", ziegel.comment)
+    End Sub
+
+    <Fact>
+    Public Sub TheStandardLibraryReads()
+        Dim lib1 As New library
+        lib1.addFileName(IO.Path.Combine(AppContext.BaseDirectory, "Bauteile", "Standard.wmlib"))
+        lib1.readFiles()
+        Assert.Contains(lib1.buildups, Function(b) b.type = buildup.buildupTypes.buildup AndAlso b.layers.Count > 0)
+        Assert.Contains(lib1.buildups, Function(b) b.type = buildup.buildupTypes.library AndAlso b.layers.Count > 0)
     End Sub
 
     <Fact>
