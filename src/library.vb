@@ -41,6 +41,17 @@ Public Class library
     Public Sub sort()
         ' Ordering ignores case and compares characters by code value, without culture rules.
         p_list = p_list.OrderBy(Function(x) x.name, StringComparer.OrdinalIgnoreCase).ToList
+        reindex()
+    End Sub
+
+    ''' <summary>
+    ''' Rebuilds p_indices after p_list was reordered or shortened.
+    ''' </summary>
+    Private Sub reindex()
+        p_indices.Clear()
+        For i As Integer = 0 To p_list.Count - 1
+            p_indices(p_list(i).name) = i
+        Next
     End Sub
 
     Public ReadOnly Property applicationFiles As List(Of String)
@@ -85,9 +96,11 @@ Public Class library
         Catch buildupError As Exception
             MsgBox("Error removing buildup " & currentBuildup.name & vbCrLf & Err.Description, vbOKOnly)
         End Try
+        reindex()
+        Dim file As IO.StreamWriter = Nothing
         Try
             Dim writer As New Xml.Serialization.XmlSerializer(GetType(library))
-            Dim file As New IO.StreamWriter(p_UserFile)
+            file = New IO.StreamWriter(p_UserFile)
             Dim xmlWriter As Xml.XmlWriter
             Dim setting As New Xml.XmlWriterSettings
             setting.Indent = True
@@ -106,7 +119,8 @@ Public Class library
             file.Close
             Return IO.Path.GetFileName(p_UserFile)
         Catch fileError As Exception
-            Throw New Exception("Fehler beim Schreiben in der Datei " & IO.Path.GetFileName(p_UserFile) , fileError.InnerException)
+            If file IsNot Nothing Then file.Close
+            Throw New Exception("Fehler beim Schreiben in der Datei " & IO.Path.GetFileName(p_UserFile) , fileError)
         End Try
     End Function
 
@@ -155,6 +169,9 @@ Public Class library
         Dim i As library = CType(mySerializer2.Deserialize(myReader2), library)
         Dim i2 As New library
         i2 = CType(mySerializer2.Deserialize(myReader3), library)
+        myReader.Close
+        myReader2.Close
+        myReader3.Close
         i.merge(i2)
         My.Application.myLib = i
     End Sub
@@ -164,31 +181,34 @@ Public Class library
         Dim mySerializer2 As New Xml.Serialization.XmlSerializer(GetType(library))
         Dim buildupLib As New library
         ' The Serialising flag is set for the time the files are being loaded and cleared
-        ' afterwards.
+        ' afterwards, also when a file fails to load.
         My.Application.Serialising = True
-        ' Reading starts from an empty library; files that do not exist are skipped without error.
-        Clear()
-        ' Application files are merged in the order they were added, so a layer in a later file
-        ' replaces a same-named layer from an earlier one.
-        For Each buildupFile As String In p_ApplicationFiles
-            If IO.File.Exists(buildupFile) Then
-                Using myReader As IO.TextReader = New IO.StreamReader(buildupFile)
+        Try
+            ' Reading starts from an empty library; files that do not exist are skipped without error.
+            Clear()
+            ' Application files are merged in the order they were added, so a layer in a later file
+            ' replaces a same-named layer from an earlier one.
+            For Each buildupFile As String In p_ApplicationFiles
+                If IO.File.Exists(buildupFile) Then
+                    Using myReader As IO.TextReader = New IO.StreamReader(buildupFile)
+                        buildupLib = New library
+                        buildupLib = CType(mySerializer2.Deserialize(myReader), library)
+                    End Using
+                    merge(buildupLib)
+                End If
+            Next
+            If IO.File.Exists(p_UserFile) Then
+                Using myReader As IO.TextReader = New IO.StreamReader(p_UserFile)
                     buildupLib = New library
                     buildupLib = CType(mySerializer2.Deserialize(myReader), library)
                 End Using
-                merge(buildupLib)
+                ' The user file is merged last and flagged as user-defined, so its layers replace
+                ' same-named standard layers and are the only ones writeToFile keeps.
+                merge(buildupLib, True)
             End If
-        Next
-        If IO.File.Exists(p_UserFile) Then
-            Using myReader As IO.TextReader = New IO.StreamReader(p_UserFile)
-                buildupLib = New library
-                buildupLib = CType(mySerializer2.Deserialize(myReader), library)
-            End Using
-            ' The user file is merged last and flagged as user-defined, so its layers replace
-            ' same-named standard layers and are the only ones writeToFile keeps.
-            merge(buildupLib, True)
-        End If
-        My.Application.Serialising = False
+        Finally
+            My.Application.Serialising = False
+        End Try
     End Sub
     ''' <summary>
     ''' Names must be unique. p_indices maps each name to its position in p_list for lookup by name.

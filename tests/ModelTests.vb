@@ -35,6 +35,10 @@ Public Class ModelTests
         Assert.Equal(12.0, wand.layers(1).gamma)
         Assert.Equal({False, True, False}, wand.layers.Select(Function(l) l.userDefined))
         Assert.False(Application.Serialising)
+
+        IO.File.WriteAllText(second, "<library>")
+        Assert.ThrowsAny(Of InvalidOperationException)(Sub() lib1.readFiles())
+        Assert.False(Application.Serialising)
     End Sub
 
     <Fact>
@@ -53,6 +57,7 @@ Public Class ModelTests
         lib1.add(decke)
 
         Assert.Equal("user.wmlib", lib1.writeToFile())
+        Assert.Null(lib1("Decke"))
 
         Dim read As New library
         read.addFileName(file, True)
@@ -153,5 +158,10 @@ Public Class ModelTests
         Assert.Throws(Of Exception)(Sub() lib1.add(New buildup With {.name = "Wand"}))
         Assert.Same(wand, lib1("Wand"))
         Assert.Null(lib1("Dach"))
+
+        Dim dach As New buildup With {.name = "Dach"}
+        lib1.add(dach)
+        lib1.sort()
+        Assert.Same(dach, lib1("Dach"))
     End Sub
 End Class
