@@ -169,16 +169,17 @@ Partial Public Class MainWindow
                 For i As Int32 = Application.myLib.buildups.Count - 1 To 0 Step -1
                     Dim buildup As buildup = Application.myLib.buildups.ElementAt(i)
                     If String.Compare(buildup.name, SaveBuildUpName, True) = 0 Then
+                        Dim result As MsgBoxResult = MsgBoxResult.No
                         ' Anfrage an Benutzer, ob (benutzerdefinierter) Bauteil gelöscht werden soll
                         If buildup.userDefined Then
-                            Dim result As MsgBoxResult = MsgBox(String.Format("Ein Benutzerdefinierter Bauteil mit dem Namen '{0}' existiert bereits." + vbCrLf +
-                                                                              "Soll dieser überschrieben werden?", SaveBuildUpName),
-                                                            vbYesNo + vbQuestion,
-                                                            "Bauteil ")
-                            If result = MsgBoxResult.Yes Then
-                                ' The stored entry is removed only on Yes.
-                                Application.myLib.buildups.RemoveAt(i)
-                            End If
+                            result = MsgBox(String.Format("Ein Benutzerdefinierter Bauteil mit dem Namen '{0}' existiert bereits." + vbCrLf +
+                                                          "Soll dieser überschrieben werden?", SaveBuildUpName),
+                                        vbYesNo + vbQuestion,
+                                        "Bauteil ")
+                        End If
+                        If result = MsgBoxResult.Yes Then
+                            ' The stored entry is removed only on Yes; otherwise the new one gets a free name.
+                            Application.myLib.buildups.RemoveAt(i)
                         Else
                             ' Suche eindeutigen Namen
                             Dim j As Int64 = 1
@@ -379,9 +380,9 @@ Partial Public Class MainWindow
             Select Case MsgBox(q + vbCrLf + "Änderungen Speichern?",
                                MsgBoxStyle.OkCancel + MsgBoxStyle.Question + MsgBoxStyle.AbortRetryIgnore,
                                "Daten Speichern?")
-                ' No branch sets e.Cancel to True, so the window closes whichever button is
-                ' chosen.
+                ' Cancel keeps the window open; Yes and No let it close.
                 Case MsgBoxResult.Cancel
+                    e.Cancel = True
                 Case MsgBoxResult.Yes
                     save()
                     DisplayStatus("Änderungen gespeichert", 3000)
@@ -485,14 +486,11 @@ Partial Public Class MainWindow
                     .ItemsSource = Nothing
                     .ItemsSource = Application.myLib.buildups.Where(Function(x) x.type = buildup.buildupTypes.buildup)
                 End With
-                ' The selection stays at the same position, except that position 0 moves to 1.
-                If index = 0 Then
-                    index = 1
-                End If
+                ' The selection stays at the same position.
                 cbx_buildups.SelectedIndex = index
-                ' The rename is recorded through the first layer's hash code, so the closing
-                ' prompt counts it; this needs at least one layer.
-                p_dataRowsEdited.Add(db.Layers(0).GetHashCode)
+                ' The rename is recorded through the build-up's hash code, so the closing prompt
+                ' counts it.
+                p_dataRowsEdited.Add(db.GetHashCode)
             End If
         End If
     End Sub
