@@ -54,8 +54,8 @@ Partial Public Class MainWindow
         MyBase.New()
         Try
             InitializeComponent()
-            ' 1 is Dialogs.getBuildup, the default when the caller sets no mode.
-            dialog = 1
+            ' getBuildup is the default when the caller sets no mode.
+            dialog = Dialogs.getBuildup
 
             ' Liste der schichtarten dem Eintrag-Typ zuordnen
             Dim types = System.Enum.GetValues(GetType(layer.LayerTypes))
@@ -64,8 +64,7 @@ Partial Public Class MainWindow
             TryCast(dgLayer.Columns(9), DataGridComboBoxColumn).ItemsSource = types
 
         Catch ex As Exception
-            ' 18 = 16 (Critical) + 2 (AbortRetryIgnore).
-            MsgBox(ex.Message, 18, "Fehler bei der Anzeige des Bauteilkatalogs")
+            MsgBox(ex.Message, MsgBoxStyle.Critical + MsgBoxStyle.AbortRetryIgnore, "Fehler bei der Anzeige des Bauteilkatalogs")
         End Try
     End Sub
 
@@ -375,10 +374,8 @@ Partial Public Class MainWindow
                 Case Else
                     q = "Einige Datenzeilen wurden geändert oder hinzugefügt."
             End Select
-            ' OkCancel (1) + AbortRetryIgnore (2) = 3, which is YesNoCancel, so the box shows Yes,
-            ' No and Cancel; 32 adds the question icon.
             Select Case MsgBox(q + vbCrLf + "Änderungen Speichern?",
-                               MsgBoxStyle.OkCancel + MsgBoxStyle.Question + MsgBoxStyle.AbortRetryIgnore,
+                               MsgBoxStyle.YesNoCancel + MsgBoxStyle.Question,
                                "Daten Speichern?")
                 ' Cancel keeps the window open; Yes and No let it close.
                 Case MsgBoxResult.Cancel

@@ -191,7 +191,7 @@ Public Class buildup
 
 
             If dataType.Equals(GetType(String)) Then
-                If LCase(Left(CStr(dataItem), 1)) = LCase(Left("ja", 1)) Then
+                If LCase(Left(CStr(dataItem), 1)) = LCase(Left(COLUMN7_REPLACEMENT_TRUE, 1)) Then
                     Return True
                 Else
                     Return False

@@ -305,7 +305,7 @@ Public Class layer
                 result(10) = "=g(RC[-9],RC[-8],RC[-7],RC[-6],RC[-5],RC[-4])"
                 ' Column 11 shows the weight from column 10 only when column 7 is TRUE or text
                 ' starting with "j". Otherwise it shows 0.
-                result(11) = "=IF(OR(RC[-4]=TRUE,LEFT(LOWER(RC[-4]),1)=""" & LCase(Left("ja", 1)) & """),RC[-1],0)"
+                result(11) = "=IF(OR(RC[-4]=TRUE,LEFT(LOWER(RC[-4]),1)=""" & LCase(Left(COLUMN7_REPLACEMENT_TRUE, 1)) & """),RC[-1],0)"
             End If
             Return result
         End Get
