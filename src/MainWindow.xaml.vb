@@ -103,7 +103,6 @@ Partial Public Class MainWindow
 
             Dim libraryPath As String
             Dim libraryFile As String
-            Dim libraryFiles As New List(Of String)
             Const libraryExtension As String = "." + LIBFILE_EXTENSION
 
             ' Programm-Suchpfade
@@ -151,7 +150,6 @@ Partial Public Class MainWindow
 
 
         Dim db As New buildup
-        Dim l As New layer
         ' Falls Bauteil übergeben wurde, Bauteil speichern
         Select Case dialog
             Case Dialogs.saveBuildup

@@ -212,7 +212,6 @@ Public Class buildup
     Public Function fromData(ByVal data As Object)
         flush()
         If IsArray(data) Then
-            Dim rows As Long = UBound(data, 1)
             Dim cols As Long
             Try
                 ' UBound throws for a one-dimensional array. That case is marked with -1.

@@ -68,20 +68,19 @@ Public Class library
     ''' Writes library to UserFile
     ''' </summary>
     Public Function writeToFile() As String
-        Dim writeLib As New library
         Dim currentLayer As New layer
         Dim currentBuildup As New buildup
         ' This is a reference to the current library, not a copy, so writing strips every non-user
         ' layer and emptied buildup from the library in memory as well.
-        writeLib = Me
+        Dim writeLib As library = Me
         Try
             ' Both loops run backwards so that removing an entry does not shift the entries still
             ' to be visited.
-            For i As Long = writeLib.buildups.Count - 1 To 0 Step -1
-                currentBuildup = writeLib.buildups(CInt(i))
+            For i As Integer = writeLib.buildups.Count - 1 To 0 Step -1
+                currentBuildup = writeLib.buildups(i)
                 Try
-                    For j As Long = currentBuildup.layers.Count - 1 To 0 Step -1
-                        currentLayer = currentBuildup.layers(CInt(j))
+                    For j As Integer = currentBuildup.layers.Count - 1 To 0 Step -1
+                        currentLayer = currentBuildup.layers(j)
                         If Not currentLayer.userDefined Then
                             currentBuildup.remove(currentLayer)
                         End If
@@ -161,14 +160,12 @@ Public Class library
         ' The application library is replaced here, so any buildups added earlier in this method
         ' are not part of the result.
         My.Application.myLib = New library
-        Dim lib2 As New library
         Dim mySerializer2 As New Xml.Serialization.XmlSerializer(GetType(library))
         Dim myReader As New IO.StreamReader("d:\temp\userdefined_y.xml")
         Dim myReader2 As IO.TextReader = New IO.StreamReader("d:\-31- AlveNo\dev\vb.net\AlneTix\AlneTix\Aufbauten2017.xml")
         Dim myReader3 As IO.TextReader = New IO.StreamReader("d:\-31- AlveNo\dev\vb.net\AlneTix\AlneTix\Bauteile2017.xml")
         Dim i As library = CType(mySerializer2.Deserialize(myReader2), library)
-        Dim i2 As New library
-        i2 = CType(mySerializer2.Deserialize(myReader3), library)
+        Dim i2 As library = CType(mySerializer2.Deserialize(myReader3), library)
         myReader.Close
         myReader2.Close
         myReader3.Close
@@ -179,7 +176,7 @@ Public Class library
     Public Sub readFiles()
         'Readfiles 
         Dim mySerializer2 As New Xml.Serialization.XmlSerializer(GetType(library))
-        Dim buildupLib As New library
+        Dim buildupLib As library
         ' The Serialising flag is set for the time the files are being loaded and cleared
         ' afterwards, also when a file fails to load.
         My.Application.Serialising = True
@@ -191,7 +188,6 @@ Public Class library
             For Each buildupFile As String In p_ApplicationFiles
                 If IO.File.Exists(buildupFile) Then
                     Using myReader As IO.TextReader = New IO.StreamReader(buildupFile)
-                        buildupLib = New library
                         buildupLib = CType(mySerializer2.Deserialize(myReader), library)
                     End Using
                     merge(buildupLib)
@@ -199,7 +195,6 @@ Public Class library
             Next
             If IO.File.Exists(p_UserFile) Then
                 Using myReader As IO.TextReader = New IO.StreamReader(p_UserFile)
-                    buildupLib = New library
                     buildupLib = CType(mySerializer2.Deserialize(myReader), library)
                 End Using
                 ' The user file is merged last and flagged as user-defined, so its layers replace
@@ -226,10 +221,9 @@ Public Class library
             ' Only one user file is kept; a later call replaces the previous name.
             p_UserFile = fileName
         Else
-            Dim files As List(Of String) = p_ApplicationFiles
             ' Duplicate application file names are ignored, which keeps each file merged only once
             ' per read.
-            If Not files.Contains(fileName) Then files.Add(fileName)
+            If Not p_ApplicationFiles.Contains(fileName) Then p_ApplicationFiles.Add(fileName)
         End If
     End Sub
 
@@ -256,9 +250,9 @@ Public Class library
                     Dim currentLayers As List(Of layer) = targetBuildup.layers
                     ' A replaced layer keeps its position in the stack; only layers with new names
                     ' are appended at the end.
-                    Dim ix As Long = currentLayers.IndexOf(currentLayer)
-                    currentLayers.RemoveAt(CInt(ix))
-                    currentLayers.Insert(CInt(ix), myNewLayer)
+                    Dim ix As Integer = currentLayers.IndexOf(currentLayer)
+                    currentLayers.RemoveAt(ix)
+                    currentLayers.Insert(ix, myNewLayer)
                 End If
             Next
         End If
