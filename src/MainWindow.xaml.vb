@@ -181,26 +181,24 @@ Partial Public Class MainWindow
                             ' Suche eindeutigen Namen
                             Dim j As Int64 = 1
                             Dim name As String
-                            Dim valid As Boolean
+                            Dim taken As Boolean
                             ' Appends a two-digit counter until no build-up has the name, compared
                             ' case-insensitively. Example: with "Wand" and "Wand_01" present, j
                             ' goes 1 → 2 and the name becomes "Wand_02"; from j = 100 the suffix
                             ' has three digits.
                             Do
                                 name = SaveBuildUpName + "_" + String.Format("{0:00}", j)
-                                valid = False
+                                taken = False
                                 For Each element As buildup In Application.myLib.buildups
                                     If String.Compare(element.name, name, True) = 0 Then
-                                        ' Here valid = True means the candidate name is taken, so
-                                        ' the loop continues.
-                                        valid = True ' Bauteil bereits vorhanden, suche neuen Namen
+                                        taken = True ' Bauteil bereits vorhanden, suche neuen Namen
                                         Exit For
                                     End If
                                 Next
-                                If valid Then
+                                If taken Then
                                     j = j + 1
                                 End If
-                            Loop While valid = True
+                            Loop While taken = True
 
                             MsgBox(String.Format("Ein Bauteil mit dem Namen '{0}' existiert bereits in der Bibliothek." + vbCrLf +
                                                  "Der Name wurde auf '{1}' angepasst.",
@@ -238,7 +236,7 @@ Partial Public Class MainWindow
     Private Sub btn_up_Click(sender As Object, e As RoutedEventArgs) Handles btn_up.Click
         Dim db As buildup = p_CurrentBuildUp
         Dim index As Integer = dgLayer.SelectedIndex
-        Dim items As Integer = db.move(index, index - 1)
+        Dim newIndex As Integer = db.move(index, index - 1)
 
         With dgLayer
             ' Setting Nothing first makes the grid read db.layers again; assigning the same
@@ -246,7 +244,7 @@ Partial Public Class MainWindow
             .ItemsSource = Nothing
             .ItemsSource = db.layers
             ' move returns the new position, which keeps the moved row selected.
-            .SelectedIndex = items
+            .SelectedIndex = newIndex
         End With
 
         DisplayStatus("Baustoff nach oben verschoben", 3000)
@@ -257,12 +255,12 @@ Partial Public Class MainWindow
     Private Sub btn_down_Click(sender As Object, e As RoutedEventArgs) Handles btn_down.Click
         Dim db As buildup = p_CurrentBuildUp
         Dim index As Integer = dgLayer.SelectedIndex
-        Dim items As Integer = db.move(index, index + 1)
+        Dim newIndex As Integer = db.move(index, index + 1)
 
         With dgLayer
             .ItemsSource = Nothing
             .ItemsSource = db.layers
-            .SelectedIndex = items
+            .SelectedIndex = newIndex
         End With
 
         DisplayStatus("Baustoff nach unten verschoben", 3000)

@@ -182,7 +182,7 @@ Public Class buildup
     ''' True only for a Boolean True or a string starting with "j" in any case. Numbers, empty cells
     ''' and other types give False.
     ''' </summary>
-    Private Function InteriorCellDataToBuildup(dataItem As Object) As Boolean
+    Private Function InteriorCellDataToBoolean(dataItem As Object) As Boolean
         Dim dataType As System.Type
         Try
             If dataItem Is Nothing Then Return False
@@ -202,7 +202,7 @@ Public Class buildup
                 Return False
             End If
         Catch ex As Exception
-            InteriorCellDataToBuildup = False
+            InteriorCellDataToBoolean = False
         End Try
     End Function
     ''' <summary>
@@ -233,7 +233,7 @@ Public Class buildup
                             .A = data(r, LBound(data, 2) + 4)
                             .e = data(r, LBound(data, 2) + 5)
                             .gDirect = data(r, LBound(data, 2) + 6)
-                            .isInterior = InteriorCellDataToBuildup(data(r, LBound(data, 2) + 7))
+                            .isInterior = InteriorCellDataToBoolean(data(r, LBound(data, 2) + 7))
                             If cols >= LBound(data, 2) + 9 Then
                                 ' The sheet's type index maps 3 to Balkenlage and 4 to
                                 ' Querschnittslage, which is the reverse of the enum values. Any

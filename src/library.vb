@@ -160,22 +160,20 @@ Public Class library
         ' The application library is replaced here, so any buildups added earlier in this method
         ' are not part of the result.
         My.Application.myLib = New library
-        Dim mySerializer2 As New Xml.Serialization.XmlSerializer(GetType(library))
         Dim myReader As New IO.StreamReader("d:\temp\userdefined_y.xml")
-        Dim myReader2 As IO.TextReader = New IO.StreamReader("d:\-31- AlveNo\dev\vb.net\AlneTix\AlneTix\Aufbauten2017.xml")
-        Dim myReader3 As IO.TextReader = New IO.StreamReader("d:\-31- AlveNo\dev\vb.net\AlneTix\AlneTix\Bauteile2017.xml")
-        Dim i As library = CType(mySerializer2.Deserialize(myReader2), library)
-        Dim i2 As library = CType(mySerializer2.Deserialize(myReader3), library)
+        Dim aufbautenReader As IO.TextReader = New IO.StreamReader("d:\-31- AlveNo\dev\vb.net\AlneTix\AlneTix\Aufbauten2017.xml")
+        Dim bauteileReader As IO.TextReader = New IO.StreamReader("d:\-31- AlveNo\dev\vb.net\AlneTix\AlneTix\Bauteile2017.xml")
+        Dim aufbautenLib As library = CType(mySerializer.Deserialize(aufbautenReader), library)
+        Dim bauteileLib As library = CType(mySerializer.Deserialize(bauteileReader), library)
         myReader.Close
-        myReader2.Close
-        myReader3.Close
-        i.merge(i2)
-        My.Application.myLib = i
+        aufbautenReader.Close
+        bauteileReader.Close
+        aufbautenLib.merge(bauteileLib)
+        My.Application.myLib = aufbautenLib
     End Sub
 
     Public Sub readFiles()
-        'Readfiles 
-        Dim mySerializer2 As New Xml.Serialization.XmlSerializer(GetType(library))
+        Dim mySerializer As New Xml.Serialization.XmlSerializer(GetType(library))
         Dim buildupLib As library
         ' The Serialising flag is set for the time the files are being loaded and cleared
         ' afterwards, also when a file fails to load.
@@ -188,14 +186,14 @@ Public Class library
             For Each buildupFile As String In p_ApplicationFiles
                 If IO.File.Exists(buildupFile) Then
                     Using myReader As IO.TextReader = New IO.StreamReader(buildupFile)
-                        buildupLib = CType(mySerializer2.Deserialize(myReader), library)
+                        buildupLib = CType(mySerializer.Deserialize(myReader), library)
                     End Using
                     merge(buildupLib)
                 End If
             Next
             If IO.File.Exists(p_UserFile) Then
                 Using myReader As IO.TextReader = New IO.StreamReader(p_UserFile)
-                    buildupLib = CType(mySerializer2.Deserialize(myReader), library)
+                    buildupLib = CType(mySerializer.Deserialize(myReader), library)
                 End Using
                 ' The user file is merged last and flagged as user-defined, so its layers replace
                 ' same-named standard layers and are the only ones writeToFile keeps.
